@@ -114,5 +114,16 @@ namespace Matrix
         public Numbers(Region region) : base(region)
         {
         }
+
+        /// <summary>
+        /// The cells themselves, by number, for callers that cannot reach the field a.
+        /// </summary>
+        public double[] Values
+        {
+            get
+            {
+                return this.a;
+            }
+        }
     }
 }
