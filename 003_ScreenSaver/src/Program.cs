@@ -87,17 +87,18 @@ namespace ScreenSaver
             if (args.Length > 0)
             {
                 string arg = args[0].ToLower().Trim();
+                string opt1 = null;
 
                 if (arg.Length > 2)
                 {
                     // Handles the "/p:1234" form, where the window handle follows the switch after
                     // a separator.
-                    string opt1 = arg.Substring(3).Trim();
+                    opt1 = arg.Substring(3).Trim();
                     arg = arg.Substring(0, 2);
                 }
                 else if (args.Length > 1)
                 {
-                    string opt1 = args[1];
+                    opt1 = args[1];
                 }
                 // The /c, /p and /s switches are the screensaver arguments Windows passes for
                 // configure, preview and full screen.
@@ -107,6 +108,7 @@ namespace ScreenSaver
                 }
                 else if (arg == "/p")
                 {
+                    Preview(opt1);
                 }
                 else if (arg == "/s")
                 {
@@ -135,6 +137,14 @@ namespace ScreenSaver
                 ScreenSaverForm ssForm = new ScreenSaverForm(screen, rnd);
                 ssForm.Show();
             }
+        }
+        /// <summary>
+        /// Kept out of Main, as ScreenSaver() is, so that Main names no type of the embedded
+        /// libraries.
+        /// </summary>
+        private static void Preview(string windowHandle)
+        {
+            Application.Run(new ScreenSaverForm(new IntPtr(long.Parse(windowHandle))));
         }
         internal static bool SettingLoadBool(string name, ref bool result)
         {

@@ -6,6 +6,7 @@ using System.Windows.Forms;
 using OpenTK;
 using OpenTK.Graphics;
 using OpenTK.Graphics.OpenGL;
+using KeyPressEventArgs = System.Windows.Forms.KeyPressEventArgs;
 
 namespace ScreenSaver
 {
@@ -48,6 +49,7 @@ namespace ScreenSaver
 
             WindowState = FormWindowState.Normal;
             FormBorderStyle = FormBorderStyle.None;
+            StartPosition = FormStartPosition.Manual;
             Bounds = target.Bounds;
             Cursor.Hide();
             TopMost = true;
