@@ -2,7 +2,7 @@
 ''' Makes hue, saturation and luminosity noise on a small wrapping region and saves it as a PNG.
 ''' Use: MapGenExample.exe seed path
 ''' </summary>
-Module Program
+Public Module Program
     Function Noise(ByVal Region As Matrix.Region, ByVal Generator As System.Random) As Matrix.Numbers
         Dim Generating As New MapGen.Generate
         Dim Rescaling As New MapGen.Rescale
