@@ -77,20 +77,25 @@ public class ProgramTests
     }
 
     [Fact]
-    public void ExeStartsAloneInAFolder()
+    public void ExeAloneInAFolderStartsThePreviewInTheGivenWindow()
     {
         string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
         Directory.CreateDirectory(folder);
         string exe = Path.Combine(folder, "ScreenSaver.exe");
         File.Copy(typeof(Program).Assembly.Location, exe);
-        ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" /c");
-        start.UseShellExecute = false;
-        start.RedirectStandardError = true;
-        using (Process process = Process.Start(start))
+        using (Form host = new Form())
         {
-            bool ended = process.WaitForExit(5000);
-            if (!ended) process.Kill();
-            Assert.False(ended, process.StandardError.ReadToEnd());
+            host.Show();
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" /p:" + host.Handle);
+            start.UseShellExecute = false;
+            start.RedirectStandardError = true;
+            using (Process process = Process.Start(start))
+            {
+                // A preview runs until its window goes; a start that fails ends at once.
+                bool ended = process.WaitForExit(5000);
+                if (!ended) process.Kill();
+                Assert.False(ended, process.StandardError.ReadToEnd());
+            }
         }
         Directory.Delete(folder, true);
     }

@@ -20,10 +20,8 @@ public class ScreenSaverFormTests : IDisposable
 
     public void Dispose()
     {
-        // Ends the generator threads of the forms that a test made, and takes the quit message
-        // that Exit leaves, which would end the next message loop on this thread.
+        // Ends the generator threads of the forms that a test made.
         Program.TerminateThreads = true;
-        Application.DoEvents();
     }
 
     [Fact]
@@ -52,17 +50,13 @@ public class ScreenSaverFormTests : IDisposable
         {
             Raise(form.OpenTKControl, "OnMouseMove", new MouseEventArgs(MouseButtons.None, 0, 100, 100, 0));
             Raise(form.OpenTKControl, "OnMouseMove", new MouseEventArgs(MouseButtons.None, 0, 140, 130, 0));
-            Assert.False(Program.TerminateThreads);
+            Assert.False(Ended());
             Raise(form.OpenTKControl, "OnMouseMove", new MouseEventArgs(MouseButtons.None, 0, 150, 150, 0));
-            Assert.True(Program.TerminateThreads);
-
-            Program.TerminateThreads = false;
+            Assert.True(Ended());
             Raise(form.OpenTKControl, "OnKeyPress", new KeyPressEventArgs('a'));
-            Assert.True(Program.TerminateThreads);
-
-            Program.TerminateThreads = false;
+            Assert.True(Ended());
             Raise(form.OpenTKControl, "OnMouseClick", new MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0));
-            Assert.True(Program.TerminateThreads);
+            Assert.True(Ended());
         }
     }
 
@@ -80,6 +74,18 @@ public class ScreenSaverFormTests : IDisposable
                 Assert.Equal(new Size(200, 150), preview.Size);
             }
         }
+    }
+
+    /// <summary>
+    /// Whether the saver was told to end since the last look. It also takes the quit message that
+    /// each Exit leaves, which would end the next message loop on this thread.
+    /// </summary>
+    private static bool Ended()
+    {
+        bool ended = Program.TerminateThreads;
+        Program.TerminateThreads = false;
+        Application.DoEvents();
+        return ended;
     }
 
     private static void Raise(Control control, string method, EventArgs e)
