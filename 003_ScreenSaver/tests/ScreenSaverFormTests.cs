@@ -38,6 +38,7 @@ public class ScreenSaverFormTests : IDisposable
             }
 
             Assert.True(form.FrameNumber >= 2);
+            Assert.Equal(Screen.PrimaryScreen.Bounds, form.Bounds);
             Assert.Equal(new int[] { 128, 128 }, form.SourceH.Maps[0].Region.Sizes);
             Assert.Contains(form.Texture.Where((value, i) => i % 4 != 3), value => value != 0);
         }
