@@ -44,7 +44,8 @@ Public Class SaveBitmapRGBA
         Next y
         Try
             Bitmap.Save(Path)
-        Catch
+        Finally
+            Bitmap.Dispose()
         End Try
     End Sub
 End Class
@@ -80,7 +81,8 @@ Public Class SaveBitmapAlpha
         Next y
         Try
             Bitmap.Save(Path)
-        Catch
+        Finally
+            Bitmap.Dispose()
         End Try
     End Sub
 End Class

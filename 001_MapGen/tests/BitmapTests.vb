@@ -48,5 +48,12 @@ Public Class BitmapTests
             Assert.Equal(System.Drawing.Color.FromArgb(100, 255, 255, 255), Picture.GetPixel(1, 0))
         End Using
         System.IO.File.Delete(Path)
+
+        ' A folder that does not exist: the failure reaches the caller.
+        Dim Missing As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.Guid.NewGuid().ToString(), "picture.png")
+        RGBA.Path = Missing
+        Assert.ThrowsAny(Of System.Exception)(Sub() RGBA.Perform())
+        Alpha.Path = Missing
+        Assert.ThrowsAny(Of System.Exception)(Sub() Alpha.Perform())
     End Sub
 End Class
