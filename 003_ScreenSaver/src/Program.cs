@@ -148,43 +148,51 @@ namespace ScreenSaver
         }
         internal static bool SettingLoadBool(string name, ref bool result)
         {
-            RegistryKey key = Registry.CurrentUser.OpenSubKey(RegistryKey);
-            if (key != null) 
+            using (RegistryKey key = Registry.CurrentUser.OpenSubKey(RegistryKey))
             {
-                object value = key.GetValue(name);
-                if (value is string)
+                if (key != null) 
                 {
-                    // An unparsable string sets the result to false yet still reports success.
-                    bool.TryParse((string)value, out result);
-                    return true;
+                    object value = key.GetValue(name);
+                    if (value is string)
+                    {
+                        // An unparsable string sets the result to false yet still reports success.
+                        bool.TryParse((string)value, out result);
+                        return true;
+                    }
                 }
             }
             return false;
         }
         internal static bool SettingLoadInt(string name, ref int result, int min, int max)
         {
-            RegistryKey key = Registry.CurrentUser.OpenSubKey(RegistryKey);
-            if (key != null)
+            using (RegistryKey key = Registry.CurrentUser.OpenSubKey(RegistryKey))
             {
-                object value = key.GetValue(name);
-                // Only DWORD values are read; a number stored as text is ignored.
-                if (value is int)
+                if (key != null)
                 {
-                    result = Math.Min( Math.Max( (int)value, min), max);
-                    return true;
+                    object value = key.GetValue(name);
+                    // Only DWORD values are read; a number stored as text is ignored.
+                    if (value is int)
+                    {
+                        result = Math.Min( Math.Max( (int)value, min), max);
+                        return true;
+                    }
                 }
             }
             return false;
         }
         internal static void SettingSaveBool(string name, bool value)
         {
-            RegistryKey key = Registry.CurrentUser.CreateSubKey(RegistryKey);
-            key.SetValue(name, value.ToString());
+            using (RegistryKey key = Registry.CurrentUser.CreateSubKey(RegistryKey))
+            {
+                key.SetValue(name, value.ToString());
+            }
         }
         internal static void SettingSaveInt(string name, int value)
         {
-            RegistryKey key = Registry.CurrentUser.CreateSubKey(RegistryKey);
-            key.SetValue(name, value);
+            using (RegistryKey key = Registry.CurrentUser.CreateSubKey(RegistryKey))
+            {
+                key.SetValue(name, value);
+            }
         }
     }
 }
