@@ -6,7 +6,7 @@ namespace Matrix
 {
     public class Values<DataType>
     {
-        public readonly DataType[] a;
+        public readonly DataType[] Cells;
         public readonly Region Region;
 
         /// <summary>
@@ -16,7 +16,7 @@ namespace Matrix
         public Values(Region region)
         {
             this.Region = region;
-            this.a = new DataType[region.Count];
+            this.Cells = new DataType[region.Count];
         }
 
         /// <summary>
@@ -29,11 +29,11 @@ namespace Matrix
             {
                 // Indexing goes through GetNumberWrapped, while ToArray maps positions with
                 // GetNumber.
-                return this.a[this.Region.GetNumberWrapped(positions)];
+                return this.Cells[this.Region.GetNumberWrapped(positions)];
             }
             set
             {
-                this.a[this.Region.GetNumberWrapped(positions)] = value;
+                this.Cells[this.Region.GetNumberWrapped(positions)] = value;
             }
         }
 
@@ -52,7 +52,7 @@ namespace Matrix
                             DataType[] a = new DataType[this.Region.Sizes[0]];
                             for (int x = 0; x <= this.Region.Sizes[0] - 1; x++)
                             {
-                                a[x] = this.a[this.Region.GetNumber(new int[] { x })];
+                                a[x] = this.Cells[this.Region.GetNumber(new int[] { x })];
                             }
                             return a;
                         }
@@ -65,7 +65,7 @@ namespace Matrix
                             {
                                 for (int x = 0; x <= this.Region.Sizes[0] - 1; x++)
                                 {
-                                    a[x, y] = this.a[this.Region.GetNumber(new int[] { x, y })];
+                                    a[x, y] = this.Cells[this.Region.GetNumber(new int[] { x, y })];
                                 }
                             }
                             return a;
@@ -79,7 +79,7 @@ namespace Matrix
                                 {
                                     for (int x = 0; x <= this.Region.Sizes[0] - 1; x++)
                                     {
-                                        a[x, y, z] = this.a[this.Region.GetNumber(new int[] { x, y, z })];
+                                        a[x, y, z] = this.Cells[this.Region.GetNumber(new int[] { x, y, z })];
                                     }
                                 }
                             }
@@ -116,13 +116,13 @@ namespace Matrix
         }
 
         /// <summary>
-        /// The cells themselves, by number, for callers that cannot reach the field a.
+        /// The cells by number, under the name that MapGen's maps use.
         /// </summary>
         public double[] Values
         {
             get
             {
-                return this.a;
+                return this.Cells;
             }
         }
     }
