@@ -145,14 +145,14 @@ Public Class BitmapHSL
         Dim BaseLine As Double
         Dim HueOffsetG, HueOffsetB As Double
         Dim i As Integer
-        Dim C As Double
+        Dim Grey As Double
         Region = Hue.Region
         RGB = New BitmapRGBA
         RGB.MapR = New Matrix.Numbers(Region)
         RGB.MapG = New Matrix.Numbers(Region)
         RGB.MapB = New Matrix.Numbers(Region)
         RGB.MapA = New Matrix.Numbers(Region)
-        BaseLine = (1 / 2)
+        BaseLine = 0.5
         HueOffsetG = (1 / 2 + 1 / 3)
         HueOffsetB = (1 / 2 - 1 / 3)
         For i = 0 To Hue.Region.Last
@@ -163,13 +163,13 @@ Public Class BitmapHSL
             WeightG = Math.Min(Math.Max(2 - 3 * Math.Abs(2 * ((1 + Hue.Values(i) - HueOffsetG) Mod 1) - 1), 0), 1)
             WeightB = Math.Min(Math.Max(2 - 3 * Math.Abs(2 * ((1 + Hue.Values(i) - HueOffsetB) Mod 1) - 1), 0), 1)
             ' Saturation blends the hue colour with a grey of level L. For example, hue 0, S 0.5
-            ' and L 0.4 give C 0.2, red 179.2, and green and blue 51.2, floored later to 179, 51
-            ' and 51.
-            C = Luminosity.Values(i) * (1 - Saturation.Values(i))
+            ' and L 0.4 give Grey 0.2, red 179.2, and green and blue 51.2, floored later to 179,
+            ' 51 and 51.
+            Grey = Luminosity.Values(i) * (1 - Saturation.Values(i))
             ' An input of 1 scales to 256, which BitmapRGBA clamps to 255.
-            RGB.MapR.Values(i) = 256 * (WeightR * Saturation.Values(i) + C)
-            RGB.MapG.Values(i) = 256 * (WeightG * Saturation.Values(i) + C)
-            RGB.MapB.Values(i) = 256 * (WeightB * Saturation.Values(i) + C)
+            RGB.MapR.Values(i) = 256 * (WeightR * Saturation.Values(i) + Grey)
+            RGB.MapG.Values(i) = 256 * (WeightG * Saturation.Values(i) + Grey)
+            RGB.MapB.Values(i) = 256 * (WeightB * Saturation.Values(i) + Grey)
             RGB.MapA.Values(i) = 256 * Alpha.Values(i)
         Next i
         RGB.Offsets = {0, 0}

@@ -58,7 +58,7 @@ Public Class Generate
     End Sub
     Public Sub Perform()
         Dim UpperX As Integer
-        Dim Resize As Stretch
+        Dim Stretcher As Stretch
         Dim NewSize As Integer()
         Dim Smooth As SmoothRadius
         Dim Count As Integer
@@ -68,15 +68,15 @@ Public Class Generate
         UpperX = Region.Sizes.GetUpperBound(0)
         ToInflate = New Matrix.Numbers(Region)
 
-        Resize = New Stretch
+        Stretcher = New Stretch
         Smooth = New SmoothRadius
-        Smooth.Radius = (2 + 1 / 2)
+        Smooth.Radius = 2.5
 
         Multiplier = 1
         Count = 0
         Do
             Randomize(Multiplier)
-            Multiplier *= (1 / 2)
+            Multiplier *= 0.5
 
             Smooth.Map = ToInflate
             Smooth.Perform()
@@ -85,16 +85,16 @@ Public Class Generate
             ' The exit comes after smoothing, so the final noise pass is always smoothed.
             If Count = Inflations Then Exit Do Else Count += 1
 
-            Resize.Map = ToInflate
+            Stretcher.Map = ToInflate
 
             ReDim NewSize(UpperX)
             For i = 0 To UpperX
                 NewSize(i) = ToInflate.Region.Sizes(i) * 2
             Next i
-            Resize.Region = New Matrix.Region(NewSize, Region.Wrapping)
+            Stretcher.Region = New Matrix.Region(NewSize, Region.Wrapping)
 
-            Resize.Perform()
-            ToInflate = Resize.Result
+            Stretcher.Perform()
+            ToInflate = Stretcher.Result
 
             ' This receives the already halved multiplier, the amount the next Randomize adds.
             AfterInflate(Multiplier)
@@ -110,9 +110,7 @@ Public Class Multiply
     Public SourceB As Matrix.Numbers
     Public Result As Matrix.Numbers
     Public Sub Perform()
-        Dim UpperX As Integer
         Dim i As Integer
-        UpperX = SourceA.Region.Sizes.GetUpperBound(0)
         Result = New Matrix.Numbers(SourceA.Region)
         For i = 0 To Result.Region.Last
             Result.Values(i) = SourceA.Values(i) * SourceB.Values(i)
@@ -124,9 +122,7 @@ Public Class ToPowerSigned
     Public Exponent As Matrix.Numbers
     Public Result As Matrix.Numbers
     Public Sub Perform()
-        Dim UpperX As Integer
         Dim i As Integer
-        UpperX = Map.Region.Sizes.GetUpperBound(0)
         Result = New Matrix.Numbers(Map.Region)
         For i = 0 To Result.Region.Last
             ' Restoring the sign after the power avoids NaN for negative bases: -8 to the 1/3
@@ -141,9 +137,7 @@ Public Class Divide
     Public Denominator As Matrix.Numbers
     Public Result As Matrix.Numbers
     Public Sub Perform()
-        Dim UpperX As Integer
         Dim i As Integer
-        UpperX = Numerator.Region.Sizes.GetUpperBound(0)
         Result = New Matrix.Numbers(Numerator.Region)
         For i = 0 To Result.Region.Last
             ' A zero denominator gives infinity or NaN, not an exception.

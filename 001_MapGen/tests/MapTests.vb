@@ -16,14 +16,14 @@ Public Class MapTests
 
     <Fact>
     Public Sub GenerateDoublesEveryDimensionPerInflation()
-        Dim Once As Matrix.Numbers = Generated(3, 7)
+        Dim Inflated As Matrix.Numbers = Generated(3, 7)
 
         Assert.Equal({2, 3}, Generated(0, 7).Region.Sizes)
-        Assert.Equal({16, 24}, Once.Region.Sizes)
-        Assert.Equal({True, False}, Once.Region.Wrapping)
-        Assert.Equal(Once.Values, Generated(3, 7).Values)
-        Assert.NotEqual(Once.Values, Generated(3, 8).Values)
-        Assert.True(Once.Values.Max() > Once.Values.Min())
+        Assert.Equal({16, 24}, Inflated.Region.Sizes)
+        Assert.Equal({True, False}, Inflated.Region.Wrapping)
+        Assert.Equal(Inflated.Values, Generated(3, 7).Values)
+        Assert.NotEqual(Inflated.Values, Generated(3, 8).Values)
+        Assert.True(Inflated.Values.Max() > Inflated.Values.Min())
     End Sub
 
     <Fact>
