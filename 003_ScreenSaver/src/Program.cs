@@ -34,7 +34,7 @@ namespace ScreenSaver
         {
             // Bundled libraries are loaded from embedded resources so the screensaver can run as a
             // single file.
-            using (Stream stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resource))
+            using (Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(resource))
             {
                 byte[] bytes = new byte[stream.Length];
                 stream.Read(bytes, 0, (int)stream.Length);
@@ -87,18 +87,18 @@ namespace ScreenSaver
             if (args.Length > 0)
             {
                 string arg = args[0].ToLower().Trim();
-                string opt1 = null;
+                string windowHandle = null;
 
                 if (arg.Length > 2)
                 {
                     // Handles the "/p:1234" form, where the window handle follows the switch after
                     // a separator.
-                    opt1 = arg.Substring(3).Trim();
+                    windowHandle = arg.Substring(3).Trim();
                     arg = arg.Substring(0, 2);
                 }
                 else if (args.Length > 1)
                 {
-                    opt1 = args[1];
+                    windowHandle = args[1];
                 }
                 // The /c, /p and /s switches are the screensaver arguments Windows passes for
                 // configure, preview and full screen.
@@ -108,7 +108,7 @@ namespace ScreenSaver
                 }
                 else if (arg == "/p")
                 {
-                    Preview(opt1);
+                    Preview(windowHandle);
                 }
                 else if (arg == "/s")
                 {

@@ -71,9 +71,9 @@ namespace ScreenSaver
 
             WindowState = FormWindowState.Normal;
             FormBorderStyle = FormBorderStyle.None;
-            Rectangle ParentRect;
-            GetClientRect(windowHandle, out ParentRect);
-            Size = ParentRect.Size;
+            Rectangle parentRect;
+            GetClientRect(windowHandle, out parentRect);
+            Size = parentRect.Size;
             Location = new Point(0, 0);
 
             this.Random = new Random();
@@ -123,10 +123,10 @@ namespace ScreenSaver
 
             // One picker cell covers 256 pixels, rounded up so the grid always reaches the screen
             // edge; a 1920 by 1080 screen gives 8 by 5 cells.
-            Matrix.Region pickerers = new Matrix.Region( new int[] { (int)Math.Ceiling(this.Bounds.Width/256.00), (int)Math.Ceiling(this.Bounds.Height/256.00) }, new bool[] { false, false } );
+            Matrix.Region pickerRegion = new Matrix.Region( new int[] { (int)Math.Ceiling(this.Bounds.Width/256.00), (int)Math.Ceiling(this.Bounds.Height/256.00) }, new bool[] { false, false } );
 
             this.PickersX.Generator.Inflations = Program.PickerDetail;
-            this.PickersX.Generator.Region = pickerers;
+            this.PickersX.Generator.Region = pickerRegion;
             this.PickersX.MinMin = 0.00;
             this.PickersX.MinRange = 2.00;
             this.PickersX.RangeMin = 1.00;
@@ -134,7 +134,7 @@ namespace ScreenSaver
             this.PickersX.Period = periodPickers;
 
             this.PickersY.Generator.Inflations = Program.PickerDetail;
-            this.PickersY.Generator.Region = pickerers;
+            this.PickersY.Generator.Region = pickerRegion;
             this.PickersY.MinMin = 0.00;
             this.PickersY.MinRange = 2.00;
             this.PickersY.RangeMin = 1.00;
@@ -144,16 +144,16 @@ namespace ScreenSaver
 
             // Each inflation doubles the grid per axis, so with PickerDetail 5 an 8-cell width
             // becomes 256 texels.
-            uint texturesize = (uint)(pickerers.Sizes[0] << Program.PickerDetail);
-            uint texturesizey = (uint)(pickerers.Sizes[1] << Program.PickerDetail);
-            uint axism=1;
+            int textureWidth = pickerRegion.Sizes[0] << Program.PickerDetail;
+            int textureHeight = pickerRegion.Sizes[1] << Program.PickerDetail;
+            int textureSide=1;
             // The texture side is the next power of two that fits both axes, so 256 by 160 texels
             // get a 256 by 256 texture.
-            while (axism < texturesize || axism < texturesizey)
+            while (textureSide < textureWidth || textureSide < textureHeight)
             {
-                axism <<= 1;
+                textureSide <<= 1;
             }
-            this.TextureRegion = new Matrix.Region(new int[] { (int)axism, (int)axism }, null);
+            this.TextureRegion = new Matrix.Region(new int[] { textureSide, textureSide }, null);
             this.Texture = new byte[this.TextureRegion.Count * 4];
             for (int i = 0; i < this.TextureRegion.Count; i++)
             {
@@ -261,7 +261,7 @@ namespace ScreenSaver
                 int[] position=region.GetPosition(i);
                 // With interlacing on, only cells of one checkerboard colour are redrawn each
                 // frame, alternating by frame parity, which halves the work per tick.
-                if(Program.Interlace ==false ||(((position[0] >> 0)%2 == 0) == ((position[1] >> 0)%2 == 0)) != (FrameNumber % 2 == 0))
+                if(Program.Interlace ==false ||((position[0]%2 == 0) == (position[1]%2 == 0)) != (FrameNumber % 2 == 0))
                 {
                     double px=this.PickersX.GetValue(i);
                     double py=this.PickersY.GetValue(i);
@@ -276,14 +276,14 @@ namespace ScreenSaver
                     // squaring it then darkens the mid tones; 0.5 becomes 0.25.
                     double lValueD=(float)( ( Math.Sin(((lValue - 0.5) * Math.PI)) + 1.00) / 2.00);
                     lValueD *= lValueD;
-                    double valueT=Math.Floor(px * Program.HueDensity);
-                    double valueT2=Math.Floor(py * Program.HueDensity);
-                    int[] posT= new int[] { (int)valueT, (int)valueT2 };
+                    double valueH=Math.Floor(px * Program.HueDensity);
+                    double valueH2=Math.Floor(py * Program.HueDensity);
+                    int[] posH= new int[] { (int)valueH, (int)valueH2 };
 
                     RGBProject.HSL hsl= new RGBProject.HSL();
                     // Hue blends can leave the 0..1 range, so the unsigned mod wraps them back;
                     // negative values wrap from the top, -0.25 giving 0.75.
-                    hsl.Hue = UnsignedMod((float)SourceH.GetValue(SourceH.Maps[0].Region.GetNumberWrapped(posT)), 1f);
+                    hsl.Hue = UnsignedMod((float)SourceH.GetValue(SourceH.Maps[0].Region.GetNumberWrapped(posH)), 1f);
                     if ((hsl.Hue < 0.00) || (hsl.Hue >= 1.00)) throw new Exception();
 
                     double valueS=Math.Floor(px * Program.SaturationDensity);
@@ -298,14 +298,11 @@ namespace ScreenSaver
                     // so each redraw keeps half the previous colour and trails fade gradually.
                     float opacity=(float) Math.Pow(2.00, Program.BlurExponent / -2.00);
                     int num=this.TextureRegion.GetNumber(position) * 4;
-                    byte pdv0=this.Texture[num];
-                    byte pdv1=this.Texture[num + 1];
-                    byte pdv2=this.Texture[num + 2];
                     // Scaling by 256 and clamping to 255 lets a full value of 1.0 reach 255
                     // without overflowing the byte.
-                    Texture[num] = (byte)Math.Min(255.00, Math.Floor(256f*((rgb.Red * opacity) + ((pdv0/255f) * (1f - opacity)))));
-                    Texture[num + 1] = (byte)Math.Min(255.00, Math.Floor(256f*((rgb.Green * opacity) + ((pdv1/255f) * (1f - opacity)))));
-                    Texture[num + 2] = (byte)Math.Min(255.00, Math.Floor(256f*((rgb.Blue * opacity) + ((pdv2/255f) * (1f - opacity)))));
+                    Texture[num] = (byte)Math.Min(255.00, Math.Floor(256f*((rgb.Red * opacity) + ((Texture[num]/255f) * (1f - opacity)))));
+                    Texture[num + 1] = (byte)Math.Min(255.00, Math.Floor(256f*((rgb.Green * opacity) + ((Texture[num + 1]/255f) * (1f - opacity)))));
+                    Texture[num + 2] = (byte)Math.Min(255.00, Math.Floor(256f*((rgb.Blue * opacity) + ((Texture[num + 2]/255f) * (1f - opacity)))));
                 }
             }
 
@@ -341,25 +338,17 @@ namespace ScreenSaver
 
             // Only the part of the power-of-two texture actually filled by the grid is mapped onto
             // the unit quad; 256 of 256 by 160 of 256 gives 1.0 by 0.625.
-            float tcx=(float)region.Sizes[0] / (float)this.TextureRegion.Sizes[0];
-            float tcy=(float)region.Sizes[1] / (float)this.TextureRegion.Sizes[1];
-            Vector2 vct1=new Vector2(0.00f, 0.00f);
-            Vector2 vct2=new Vector2(0.00f, 1.00f);
-            Vector2 vct3=new Vector2(1.00f, 1.00f);
-            Vector2 vct4=new Vector2(1.00f, 0.00f);
-            Vector2 tend1=new Vector2(0.00f, 0.00f);
-            Vector2 tend2=new Vector2(0.00f, tcy);
-            Vector2 tend3=new Vector2(tcx, tcy);
-            Vector2 tend4=new Vector2(tcx, 0.00f);
+            float tcx=(float)region.Sizes[0] / this.TextureRegion.Sizes[0];
+            float tcy=(float)region.Sizes[1] / this.TextureRegion.Sizes[1];
 
             GL.TexEnv(TextureEnvTarget.TextureEnv, TextureEnvParameter.TextureEnvMode, (int)TextureEnvMode.Replace);
             GL.BindTexture(TextureTarget.Texture2D, texH);
             GL.Begin(BeginMode.Quads);
             GL.Color3(1.00f, 1.00f, 1.00f);
-            GL.TexCoord2(tend1); GL.Vertex2(vct1);
-            GL.TexCoord2(tend2); GL.Vertex2(vct2);
-            GL.TexCoord2(tend3); GL.Vertex2(vct3);
-            GL.TexCoord2(tend4); GL.Vertex2(vct4);
+            GL.TexCoord2(0.00f, 0.00f); GL.Vertex2(0.00f, 0.00f);
+            GL.TexCoord2(0.00f, tcy); GL.Vertex2(0.00f, 1.00f);
+            GL.TexCoord2(tcx, tcy); GL.Vertex2(1.00f, 1.00f);
+            GL.TexCoord2(tcx, 0.00f); GL.Vertex2(1.00f, 0.00f);
             GL.End();
 
             GL.BindTexture(TextureTarget.Texture2D, 0);
@@ -440,7 +429,7 @@ namespace ScreenSaver
 
             // Three full shifts fill all three map slots, so the blending in GetValue never reads
             // an empty slot.
-            while (sources < 3)
+            while (sources < Program.TransitionsCount)
             {
                 while (ShiftPickers() == false)
                 {
@@ -496,11 +485,6 @@ namespace ScreenSaver
             {
                 Exit();
             }
-        }
-
-        protected override void WndProc(ref Message m)
-        {
-            base.WndProc(ref m);
         }
 
         protected override void Dispose(bool disposing)

@@ -10,7 +10,7 @@ namespace ScreenSaver
     /// </summary>
     class Transitions
     {
-        public readonly Numbers[] Maps = new Numbers[3];
+        public readonly Numbers[] Maps = new Numbers[Program.TransitionsCount];
         public readonly Generate Generator = new Generate();
         public Numbers NextMap;
         public Thread Thread;
@@ -46,11 +46,11 @@ namespace ScreenSaver
 
         public void UpdateT()
         {
-            double scalef= (double)Progress / (double)Period;
-            MapsT= new double[3];
+            double scalef= (double)Progress / Period;
+            MapsT= new double[Program.TransitionsCount];
 
             double totT=0.00;
-            for (int i=0;i<3;i++)
+            for (int i=0;i<Program.TransitionsCount;i++)
             {
                 // Three cosine weights a third of a cycle apart rise and fall in turn; at scalef 0
                 // they are 0.25, 0.25 and 1.0 before normalising.
@@ -58,7 +58,7 @@ namespace ScreenSaver
                 MapsT[i] = curT;
                 totT += curT;
             }
-            for (int i = 0; i < 3; i++)
+            for (int i = 0; i < Program.TransitionsCount; i++)
             {
                 // Normalising makes the weights sum to one, so blended values stay within the
                 // rescaled map range.
@@ -72,7 +72,7 @@ namespace ScreenSaver
             int i=0;
             // The oldest map drops out and the slots move down, leaving the newest in the last
             // slot.
-            for (;i<2; i++) this.Maps[i] = this.Maps[i + 1];
+            for (;i<Program.TransitionsCount - 1; i++) this.Maps[i] = this.Maps[i + 1];
             this.Maps[i] = this.NextMap;
             this.NextMap = null;
             return true;
@@ -115,7 +115,7 @@ namespace ScreenSaver
         public double GetValue(int address)
         {
             double value=0.00;
-            for (int i=0;i<3;i++) value += this.MapsT[i] * this.Maps[i].Values[address];
+            for (int i=0;i<Program.TransitionsCount;i++) value += this.MapsT[i] * this.Maps[i].Values[address];
             return value;
         }
     }
